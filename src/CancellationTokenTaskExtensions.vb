@@ -2,6 +2,7 @@ Imports System.Threading
 
 Module CancellationTokenTaskExtensions
     ''' <summary>Returns a task that completes when the cancellation token is cancelled.</summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function AsTask(token As Threading.CancellationToken) As Task
         ' Awaiters resume off the thread calling Cancel, so they cannot stall it.
         Dim tcs As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)

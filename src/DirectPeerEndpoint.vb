@@ -74,7 +74,7 @@ Public NotInheritable Class DirectPeerEndpointStore
         ' throws here.
         Dim serialized = ProtectedData.Unprotect(protectedBytes, Entropy, DataProtectionScope.CurrentUser)
         Using input = New MemoryStream(serialized, False)
-            Dim serializer = New Xml.Serialization.XmlSerializer(GetType(List(Of DirectPeerEndpoint)))
+            Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(List(Of DirectPeerEndpoint)))
             Dim settings = New XmlReaderSettings() With {
                 .DtdProcessing = DtdProcessing.Prohibit,
                 .XmlResolver = Nothing,
@@ -124,7 +124,7 @@ Public NotInheritable Class DirectPeerEndpointStore
 
         Dim serialized As Byte()
         Using output = New MemoryStream()
-            Dim serializer = New Xml.Serialization.XmlSerializer(GetType(List(Of DirectPeerEndpoint)))
+            Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(List(Of DirectPeerEndpoint)))
             serializer.Serialize(output, endpointList)
             serialized = output.ToArray()
         End Using
