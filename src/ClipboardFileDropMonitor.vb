@@ -72,8 +72,10 @@ Public Class ClipboardFileDropMonitor
     ''' </summary>
     Private Shared Function ReadFileDrop(ByRef paths As String(), ByRef isCut As Boolean) As String
         Try
-            If Not Clipboard.ContainsFileDropList() Then Return String.Empty
-            paths = Clipboard.GetFileDropList().Cast(Of String)().ToArray()
+            ' Windows keeps a file drop as String(), Mono as a StringCollection.
+            Dim drop As IEnumerable = TryCast(Clipboard.GetData(DataFormats.FileDrop), IEnumerable)
+            If drop Is Nothing Then Return String.Empty
+            paths = drop.Cast(Of String)().ToArray()
             If paths.Length = 0 Then Return String.Empty
             Dim effect As MemoryStream = TryCast(Clipboard.GetData("Preferred DropEffect"), MemoryStream)
             If effect IsNot Nothing AndAlso effect.Length >= 4 Then

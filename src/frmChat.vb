@@ -418,6 +418,8 @@ Public Class frmChat
             Dim historyDirectory = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "ElleFen", "ChatHistory")
             Directory.CreateDirectory(historyDirectory)
             historyFile = Path.Combine(historyDirectory, PeerRemoteID & ".log")
+            ' AddMessage draws only on a window with a handle, and the caller sets the peer before Show.
+            If Not IsHandleCreated Then CreateHandle()
             LoadChatHistory()
         End If
     End Sub
