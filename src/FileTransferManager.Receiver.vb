@@ -14,8 +14,8 @@ Partial Public Class FileTransferManager
             Return False
         End If
         Dim parts = message.Split("|"c)
-        ' Too short to carry an ID or request kind, so it is ignored.
-        If parts.Length < 3 Then Return True
+        ' Too short to carry an ID or request kind, so it is ignored; only REQUEST_CANCEL has none.
+        If parts.Length < 3 AndAlso parts(1) <> "REQUEST_CANCEL" Then Return True
         Select Case parts(1)
             Case "BEGIN"
                 ' A BEGIN with any other field count is dropped without a reply.
@@ -205,6 +205,9 @@ Partial Public Class FileTransferManager
         incoming.ExpectedHash = parts(6)
         Dim failure As Exception = Nothing
         Try
+            ' Closes any earlier entry for the same ID first, so its stream no longer holds the
+            ' partial file open.
+            CloseIncoming(id, False)
             ' OpenOrCreate keeps earlier bytes for resume. FileShare.None keeps other writers out
             ' while the transfer is open.
             incoming.Stream = New FileStream(partialPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None, ChunkBytes, True)
@@ -213,9 +216,6 @@ Partial Public Class FileTransferManager
             If incoming.Stream.Length > expected Then incoming.Stream.SetLength(0)
             incoming.Stream.Position = incoming.Stream.Length
             SyncLock _sync
-                ' Closes any earlier entry for the same ID before replacing it. SyncLock is
-                ' re-entrant, so CloseIncoming taking the same lock does not block.
-                CloseIncoming(id, False)
                 _incoming(id) = incoming
             End SyncLock
             ' The current length is the resume offset. The sender rejects values outside 0 to its
