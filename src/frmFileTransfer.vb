@@ -42,9 +42,6 @@ Public Class frmFileTransfer
         }
 
         Controls.Add(pnlTransferCard)
-        ' The card is moved to the back of the z-order so the title, buttons and labels drawn on
-        ' the form appear on top of it.
-        pnlTransferCard.SendToBack()
         RoundedPanelStyler.Apply(pnlTransferCard, 20, Color.FromArgb(217, 224, 234), 2)
 
         Dim btnSendFile = CreateActionButton("Send File", 30, 100)
@@ -83,6 +80,9 @@ Public Class frmFileTransfer
         ' A range of 1000 gives the bar tenth-of-a-percent resolution.
         _progress.Maximum = 1000
         Controls.Add(_progress)
+        ' The card is moved to the back of the z-order so the title, buttons and labels drawn on
+        ' the form appear on top of it.
+        pnlTransferCard.SendToBack()
 
         AddHandler _manager.ProgressChanged, AddressOf OnProgressChanged
         AddHandler _manager.StatusChanged, AddressOf OnStatusChanged
