@@ -29,6 +29,9 @@ up)
     ip -n "$APP" route add default via 10.77.0.1
     ip -n "$APP" route add 224.0.0.0/4 dev ellefen-app0
     ip -n "$ROUTER" route add 224.0.0.0/4 dev ellefen-rt0
+    # The router has no uplink: it answers packets for other networks (DNS, outside hosts) with
+    # ICMP unreachable at once, unthrottled, so they fail at once instead of timing out.
+    ip netns exec "$ROUTER" sh -c 'echo 1 >/proc/sys/net/ipv4/ip_forward; echo 0 >/proc/sys/net/ipv4/icmp_ratelimit'
     ;;
 down)
     down
