@@ -63,7 +63,6 @@ Partial Class frmIncomingRequest
         '
         Me.btnAccept.BackColor = System.Drawing.Color.FromArgb(CType(CType(40, Byte), Integer), CType(CType(167, Byte), Integer), CType(CType(100, Byte), Integer))
         Me.btnAccept.Cursor = System.Windows.Forms.Cursors.Hand
-        Me.btnAccept.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.btnAccept.FlatStyle = System.Windows.Forms.FlatStyle.Flat
         Me.btnAccept.Font = New System.Drawing.Font("Segoe UI", 9.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.btnAccept.ForeColor = System.Drawing.Color.White

@@ -50,24 +50,6 @@ Public Class NetworkDiscoveryTests
     End Class
 
     ''' <summary>
-    ''' Mono's WindowsFormsSynchronizationContext posts every continuation to the thread of the
-    ''' first control the process made, which is an earlier test's finished UI thread here. This one
-    ''' posts to the thread of the given form, as the program's single UI thread gets them.
-    ''' </summary>
-    Private NotInheritable Class FormContext
-        Inherits SynchronizationContext
-        Private ReadOnly _form As Form
-
-        Public Sub New(form As Form)
-            _form = form
-        End Sub
-
-        Public Overrides Sub Post(callback As SendOrPostCallback, state As Object)
-            _form.BeginInvoke(callback, New Object() {state})
-        End Sub
-    End Class
-
-    ''' <summary>
     ''' Discovery broadcasts and SSDP multicasts, so nothing here runs outside the namespace.
     ''' </summary>
     Public Sub New()
@@ -169,7 +151,6 @@ Public Class NetworkDiscoveryTests
                          Using settings As New frmDirectPeerSettings()
                              settings.Show(host)
                              Dim found As ComboBox = settings.Controls.OfType(Of ComboBox)().Single()
-                             SynchronizationContext.SetSynchronizationContext(New FormContext(host))
                              settings.Controls.OfType(Of Button)().Single(Function(button) button.Text = "Discover LAN").PerformClick()
                              Assert.True(UiThread.WaitFor(Function() found.Items.Count > 0, 8000), "No agent listed.")
                              Assert.Equal(Environment.MachineName & "  |  10.77.0.1", found.Items(0))

@@ -12,6 +12,7 @@ Module UiThread
         Dim worker As New Thread(Sub()
                                      Using host As New Form() With {.ShowInTaskbar = False}
                                          AddHandler host.Load, Sub()
+                                                                   SynchronizationContext.SetSynchronizationContext(New HostContext(host))
                                                                    Try
                                                                        body(host)
                                                                    Catch ex As Exception
@@ -19,6 +20,7 @@ Module UiThread
                                                                        host.Close()
                                                                    End Try
                                                                End Sub
+                                         WindowsFormsSynchronizationContext.AutoInstall = False
                                          Application.Run(host)
                                      End Using
                                  End Sub)
@@ -27,6 +29,31 @@ Module UiThread
         If Not worker.Join(timeoutMilliseconds) Then Throw New TimeoutException("The UI thread did not finish.")
         If failure IsNot Nothing Then Throw New Exception("UI thread failed", failure)
     End Sub
+
+    ''' <summary>
+    ''' Mono's WindowsFormsSynchronizationContext posts every await continuation to one control made
+    ''' on the first thread that used it, which an earlier test's loop may have left; this one posts
+    ''' to host. Continuations that come after the forms are gone (a screen frame in flight at close,
+    ''' whose error notice names the disposed form) are dropped.
+    ''' </summary>
+    Private Class HostContext
+        Inherits SynchronizationContext
+        Private ReadOnly host As Form
+        Public Sub New(host As Form)
+            Me.host = host
+        End Sub
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            Try
+                host.BeginInvoke(New Action(Sub()
+                                                Try
+                                                    d(state)
+                                                Catch ex As ObjectDisposedException
+                                                End Try
+                                            End Sub))
+            Catch ex As InvalidOperationException
+            End Try
+        End Sub
+    End Class
 
     ''' <summary>
     ''' Keeps the message loop running until condition holds or the time is up.
