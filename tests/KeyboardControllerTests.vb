@@ -7,38 +7,26 @@
 Public Class KeyboardControllerTests
 
     Private Shared Sub WithAttachedForm(body As Action(Of KeyboardController, TextBox, List(Of String)))
-        Dim failure As Exception = Nothing
-        Dim worker As New Thread(
-            Sub()
-                Try
-                    Using form As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New System.Drawing.Point(50, 50)},
-                          box As New TextBox With {.Width = 200},
-                          controller As New KeyboardController()
-                        Dim messages As New List(Of String)()
-                        form.Controls.Add(box)
-                        form.Show()
-                        controller.AttachToForm(form)
-                        AddHandler controller.KeyboardMessageReady, Sub(message) messages.Add(message)
-                        Cursor.Position = box.PointToScreen(New System.Drawing.Point(5, 5))
-                        box.Focus()
-                        Pump()
-                        body(controller, box, messages)
-                    End Using
-                Catch ex As Exception
-                    failure = ex
-                End Try
-            End Sub)
-        worker.SetApartmentState(ApartmentState.STA)
-        worker.Start()
-        worker.Join()
-        If failure IsNot Nothing Then Throw New Exception("Failed on the form thread", failure)
+        UiThread.Run(Sub(host)
+                         Using form As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New System.Drawing.Point(50, 50)},
+                               box As New TextBox With {.Width = 200},
+                               controller As New KeyboardController()
+                             Dim messages As New List(Of String)()
+                             form.Controls.Add(box)
+                             form.Show()
+                             controller.AttachToForm(form)
+                             AddHandler controller.KeyboardMessageReady, Sub(message) messages.Add(message)
+                             Cursor.Position = box.PointToScreen(New System.Drawing.Point(5, 5))
+                             box.Focus()
+                             Pump()
+                             body(controller, box, messages)
+                         End Using
+                         host.Close()
+                     End Sub)
     End Sub
 
     Private Shared Sub Pump()
-        For i As Integer = 1 To 30
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Next
+        UiThread.WaitFor(Function() False, 300)
     End Sub
 
     <Fact>

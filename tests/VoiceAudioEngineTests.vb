@@ -20,14 +20,6 @@ Public Class VoiceAudioEngineTests
         File.Delete(speakerFile)
     End Sub
 
-    Private Shared Function WaitUntil(condition As Func(Of Boolean)) As Boolean
-        Dim until As Date = Date.UtcNow.AddSeconds(5)
-        Do Until condition() OrElse Date.UtcNow > until
-            Thread.Sleep(20)
-        Loop
-        Return condition()
-    End Function
-
     <Fact>
     Public Sub CapturedMicrophoneAudioPlaysBackByteForByte()
         Dim spoken(6399) As Byte
@@ -40,7 +32,7 @@ Public Class VoiceAudioEngineTests
                                              End SyncLock
                                          End Sub
         engine.StartCapture()
-        Assert.True(WaitUntil(Function() captured.Length >= 9600))
+        Assert.True(UiThread.WaitFor(Function() captured.Length >= 9600))
         engine.StopCapture()
         Dim pcm As Byte() = captured.ToArray()
         Assert.Equal(spoken, pcm.Take(6400).ToArray())
@@ -48,7 +40,7 @@ Public Class VoiceAudioEngineTests
         Dim sent As Byte() = CType(pcm.Clone(), Byte())
         engine.PlayPcm(pcm)
         Assert.Equal(sent, pcm)
-        Assert.True(WaitUntil(Function() New FileInfo(speakerFile).Length >= pcm.Length))
+        Assert.True(UiThread.WaitFor(Function() New FileInfo(speakerFile).Length >= pcm.Length))
         Assert.Equal(pcm, File.ReadAllBytes(speakerFile))
     End Sub
 
@@ -74,7 +66,7 @@ Public Class VoiceAudioEngineTests
                                              handling = False
                                          End Sub
         engine.StartCapture()
-        Assert.True(WaitUntil(Function() raised > 0))
+        Assert.True(UiThread.WaitFor(Function() raised > 0))
         engine.StopCapture()
         Assert.False(handling, "StopCapture waits for a block being handled")
         Dim atStop As Integer = raised
@@ -94,7 +86,7 @@ Public Class VoiceAudioEngineTests
         Dim first As Byte() = Enumerable.Repeat(CByte(1), 3200).ToArray()
         engine.PlayPcm(first)
         engine.PlayPcm(Enumerable.Repeat(CByte(2), 32000).ToArray())
-        Assert.True(WaitUntil(Function() New FileInfo(speakerFile).Length > 0))
+        Assert.True(UiThread.WaitFor(Function() New FileInfo(speakerFile).Length > 0))
         engine.StopPlayback()
         Thread.Sleep(1200)
         Assert.Equal(first, File.ReadAllBytes(speakerFile))
