@@ -70,9 +70,46 @@ Namespace Global.System.Security.Cryptography.X509Certificates
             Dim attributes As New Hashtable()
             attributes.Add(MonoX509.PKCS9.localKeyId, New ArrayList() From {New Byte() {1, 0, 0, 0}})
             pfx.AddCertificate(New MonoX509.X509Certificate(builder.Sign(_key)), attributes)
-            pfx.AddPkcs8ShroudedKeyBag(_key, attributes)
+            pfx.AddPkcs8ShroudedKeyBag(New MinimalRsa(_key), attributes)
             Return New X509Certificate2(pfx.GetBytes(), String.Empty, X509KeyStorageFlags.Exportable)
         End Function
+
+        ''' <summary>
+        ''' Gives PKCS8 the key's numbers without the leading zero bytes that Mono pads them with:
+        ''' a padded INTEGER is not DER, and Mono's PKCS#12 reader then drops the key.
+        ''' </summary>
+        Private NotInheritable Class MinimalRsa
+            Inherits RSA
+            Private ReadOnly _key As RSA
+
+            Public Sub New(key As RSA)
+                _key = key
+            End Sub
+
+            Public Overrides Function ExportParameters(includePrivateParameters As Boolean) As RSAParameters
+                Dim parameters = _key.ExportParameters(includePrivateParameters)
+                parameters.D = WithoutLeadingZeros(parameters.D)
+                parameters.P = WithoutLeadingZeros(parameters.P)
+                parameters.Q = WithoutLeadingZeros(parameters.Q)
+                parameters.DP = WithoutLeadingZeros(parameters.DP)
+                parameters.DQ = WithoutLeadingZeros(parameters.DQ)
+                parameters.InverseQ = WithoutLeadingZeros(parameters.InverseQ)
+                Return parameters
+            End Function
+
+            Public Overrides Sub ImportParameters(parameters As RSAParameters)
+                Throw New NotSupportedException()
+            End Sub
+
+            Private Shared Function WithoutLeadingZeros(value As Byte()) As Byte()
+                If value Is Nothing Then Return Nothing
+                Dim start = 0
+                While start < value.Length - 1 AndAlso value(start) = 0
+                    start += 1
+                End While
+                Return value.Skip(start).ToArray()
+            End Function
+        End Class
     End Class
 
 End Namespace
