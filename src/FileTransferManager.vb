@@ -27,6 +27,9 @@ Public Class FileTransferManager
     ' Serializes payload-bearing DirectConnect messages so independently
     ' scheduled message tasks cannot reorder chunks or control messages.
     Private ReadOnly _directMessageQueue As New Threading.SemaphoreSlim(1, 1)
+    ' Messages in arrival order for the UI callbacks. A posted callback takes the oldest message
+    ' rather than its own, because Mono's message queue can run posted callbacks out of order.
+    Private ReadOnly _postedDirectMessages As New System.Collections.Concurrent.ConcurrentQueue(Of String)()
 
     Public Event ProgressChanged(transferID As String, fileName As String, transferred As Long, total As Long)
     Public Event StatusChanged(status As String)
@@ -72,7 +75,11 @@ Public Class FileTransferManager
             ' keep the single-thread ownership needed by this manager. The
             ' async handler still yields only at file I/O/socket await points,
             ' so multi-gigabyte files and heavy chat traffic do not lock the UI.
-            _uiContext.Post(Sub(state) ProcessDirectMessageAsync(CStr(state)), message)
+            _postedDirectMessages.Enqueue(message)
+            _uiContext.Post(Sub(state)
+                                Dim oldest As String = Nothing
+                                If _postedDirectMessages.TryDequeue(oldest) Then ProcessDirectMessageAsync(oldest)
+                            End Sub, Nothing)
         Else
             ' Without a captured context, the queue semaphore is the only thing serializing
             ' messages.

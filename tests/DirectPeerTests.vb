@@ -9,24 +9,30 @@ Imports System.Text
 Public Class DirectPeerFixture
     Implements IDisposable
 
-    Public Const IdA As String = "111111111", IdB As String = "222222222", PortA As Integer = 39471, PortB As Integer = 39472
+    Public Const IdA As String = "111111111", IdB As String = "222222222"
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ElleFen-DirectPeerTests-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly ServiceA As New DirectPeerService(), ServiceB As New DirectPeerService()
     Public ReadOnly SessionA, SessionB As DirectPeerSession
     Public ReadOnly ManagerA, ManagerB As FileTransferManager
 
     Public Sub New()
+        Me.New(39471)
+    End Sub
+
+    ''' <summary>B listens on the port after A's.</summary>
+    Protected Sub New(portA As Integer)
+        Dim portB = portA + 1
         Environment.SetEnvironmentVariable("ELLEFEN_TEST_PEER_STORE_PATH", Path.Combine(Root, "peers.bin"))
         Dim pinA, pinB As String
         Using a = DirectPeerCertificateStore.GetOrCreate(IdA), b = DirectPeerCertificateStore.GetOrCreate(IdB)
             pinA = DirectPeerCertificateStore.GetSha256Pin(a)
             pinB = DirectPeerCertificateStore.GetSha256Pin(b)
         End Using
-        Dim endpointA As New DirectPeerEndpoint(IdA, "127.0.0.1", PortA, pinA), endpointB As New DirectPeerEndpoint(IdB, "127.0.0.1", PortB, pinB)
+        Dim endpointA As New DirectPeerEndpoint(IdA, "127.0.0.1", portA, pinA), endpointB As New DirectPeerEndpoint(IdB, "127.0.0.1", portB, pinB)
         ' 333333333 names B's listener with A's pin, which B's certificate does not match.
-        DirectPeerEndpointStore.SaveAll({endpointA, endpointB, New DirectPeerEndpoint("333333333", "127.0.0.1", PortB, pinA)})
-        ServiceA.Start(IdA, PortA, {endpointB})
-        ServiceB.Start(IdB, PortB, {endpointA})
+        DirectPeerEndpointStore.SaveAll({endpointA, endpointB, New DirectPeerEndpoint("333333333", "127.0.0.1", portB, pinA)})
+        ServiceA.Start(IdA, portA, {endpointB})
+        ServiceB.Start(IdB, portB, {endpointA})
         Dim accepted As New TaskCompletionSource(Of DirectPeerSession)()
         AddHandler ServiceB.SessionAccepted, Sub(session) accepted.TrySetResult(session)
         SessionA = ServiceA.ConnectAsync(IdB).Result
@@ -210,4 +216,55 @@ Public Class DirectPeerTests
         Assert.Equal("FILE|READY|" & id & "|0", Await ReplyAsync(id, Function() F.ManagerB.HandleMessageAsync(begin)))
         Await F.ManagerB.HandleMessageAsync("FILE|CANCEL|" & id)
     End Function
+End Class
+
+''' <summary>A pair of its own, whose B manager the test below replaces with one made on a UI thread.</summary>
+Public Class UiThreadDirectPeerFixture
+    Inherits DirectPeerFixture
+    Public Sub New()
+        MyBase.New(39473)
+    End Sub
+End Class
+
+Public Class DirectPeerUiThreadTests
+    Implements IClassFixture(Of UiThreadDirectPeerFixture)
+
+    Private ReadOnly F As UiThreadDirectPeerFixture
+
+    Public Sub New(fixture As UiThreadDirectPeerFixture)
+        F = fixture
+    End Sub
+
+    <Fact>
+    Public Sub ChunksPostedToABusyUiThreadAreWrittenInArrivalOrder()
+        Dim data(24576 * 1000 - 1) As Byte
+        Using random = RandomNumberGenerator.Create() : random.GetBytes(data) : End Using
+        Dim source = Path.Combine(F.NewDirectory(), "source.bin"), target = Path.Combine(F.NewDirectory(), "received.bin")
+        File.WriteAllBytes(source, data)
+        F.ManagerB.StopAllTransfers()
+        Dim sending As Task = Nothing
+        UiThread.Run(Sub(host)
+                         ' Made on the UI thread as frmMain makes it, so B's session thread posts each message here.
+                         Dim receiver As New FileTransferManager(F.SessionB) With {.SelectIncomingDestination = Function(kind, name, id) target}
+                         ' The UI thread stalls now and then, as it does while it draws screen frames, each time
+                         ' longer, so the backlog of posted messages keeps outgrowing the loop's queue.
+                         Dim busy As New System.Windows.Forms.Timer With {.Interval = 100}
+                         Dim turn = 0
+                         AddHandler busy.Tick, Sub()
+                                                   busy.Stop()
+                                                   turn += 1
+                                                   Thread.Sleep(100 * turn)
+                                                   If sending.IsCompleted Then
+                                                       receiver.StopAllTransfers()
+                                                       host.Close()
+                                                   Else
+                                                       busy.Start()
+                                                   End If
+                                               End Sub
+                         sending = Task.Run(Function() F.ManagerA.SendFileAsync(source))
+                         busy.Start()
+                     End Sub, 90000)
+        sending.Wait()
+        Assert.Equal(data, File.ReadAllBytes(target))
+    End Sub
 End Class
