@@ -216,6 +216,54 @@ Public Class DirectPeerTests
         Assert.Equal("FILE|READY|" & id & "|0", Await ReplyAsync(id, Function() F.ManagerB.HandleMessageAsync(begin)))
         Await F.ManagerB.HandleMessageAsync("FILE|CANCEL|" & id)
     End Function
+
+    <Fact>
+    Public Async Function DownloadsTheFileTheRemoteUserPicks() As Task
+        Dim source = NewFile(60000)
+        Dim target = Path.Combine(F.NewDirectory(), "downloaded.bin")
+        Dim saved As New TaskCompletionSource(Of String)(TaskCreationOptions.RunContinuationsAsynchronously)
+        Dim handler As FileTransferManager.StatusChangedEventHandler = Sub(text) If text.StartsWith("Transfer saved: ") Then saved.TrySetResult(text)
+        F.ManagerB.SelectOutgoingSource = Function(kind) If(kind = "FILE", source, Nothing)
+        F.ManagerA.SelectIncomingDestination = Function(kind, name, id) If(kind = "FILE" AndAlso name = "source.bin", target, Nothing)
+        AddHandler F.ManagerA.StatusChanged, handler
+        Await F.ManagerA.RequestFileAsync()
+        Await Within(saved.Task)
+        RemoveHandler F.ManagerA.StatusChanged, handler
+        Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(target))
+    End Function
+
+    <Fact>
+    Public Async Function ClipboardCopyDeliversTheItemsAndCutThenRemovesTheSources() As Task
+        Dim sourceFile = Path.Combine(F.NewDirectory(), "note.txt")
+        File.WriteAllText(sourceFile, "alpha")
+        Dim sourceFolder = Path.Combine(F.NewDirectory(), "docs")
+        Directory.CreateDirectory(Path.Combine(sourceFolder, "sub"))
+        File.WriteAllText(Path.Combine(sourceFolder, "sub", "b.txt"), "beta")
+        Dim items = {sourceFile, sourceFolder}
+        Dim sourcesAtBegin As New List(Of Boolean)
+
+        For Each isCut In {False, True}
+            Dim destination = F.NewDirectory()
+            F.ManagerB.SelectIncomingDestination = Function(kind, name, id)
+                                                       sourcesAtBegin.Add(File.Exists(sourceFile) AndAlso Directory.Exists(sourceFolder))
+                                                       Return If(kind = "CLIPBOARD", destination, Nothing)
+                                                   End Function
+            Await Within(F.ManagerA.SendClipboardItemsAsync(items, isCut))
+            Assert.Equal("alpha", File.ReadAllText(Path.Combine(destination, "note.txt")))
+            Assert.Equal("beta", File.ReadAllText(Path.Combine(destination, "docs", "sub", "b.txt")))
+            ' The receiver's clipboard now offers the delivered items for a paste.
+            Dim dropped As String() = Nothing
+            Dim reader As New Thread(Sub() dropped = CType(Clipboard.GetData(DataFormats.FileDrop), IEnumerable).Cast(Of String)().ToArray())
+            reader.SetApartmentState(ApartmentState.STA)
+            reader.Start()
+            reader.Join()
+            Assert.Equal({Path.Combine(destination, "docs"), Path.Combine(destination, "note.txt")}, dropped.OrderBy(Function(item) item).ToArray())
+            Assert.Equal(Not isCut, File.Exists(sourceFile))
+            Assert.Equal(Not isCut, Directory.Exists(sourceFolder))
+        Next
+        ' Both transfers began while the sources were still there.
+        Assert.Equal({True, True}, sourcesAtBegin.ToArray())
+    End Function
 End Class
 
 ''' <summary>A pair of its own, whose B manager the test below replaces with one made on a UI thread.</summary>
