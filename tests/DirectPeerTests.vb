@@ -47,6 +47,15 @@ Public Class DirectPeerFixture
         Return Directory.CreateDirectory(Path.Combine(Root, Guid.NewGuid().ToString("N"))).FullName
     End Function
 
+    ''' <summary>A source.bin of size random bytes in a new directory.</summary>
+    Public Function NewFile(size As Integer) As String
+        Dim data(size - 1) As Byte
+        Using random = RandomNumberGenerator.Create() : random.GetBytes(data) : End Using
+        Dim filePath = Path.Combine(NewDirectory(), "source.bin")
+        File.WriteAllBytes(filePath, data)
+        Return filePath
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         ServiceA.Dispose()
         ServiceB.Dispose()
@@ -66,14 +75,6 @@ Public Class DirectPeerTests
     Private Shared Async Function Within(work As Task) As Task
         If Await Task.WhenAny(work, Task.Delay(20000)) IsNot work Then Throw New TimeoutException()
         Await work
-    End Function
-
-    Private Function NewFile(size As Integer) As String
-        Dim data(size - 1) As Byte
-        Using random = RandomNumberGenerator.Create() : random.GetBytes(data) : End Using
-        Dim filePath = Path.Combine(F.NewDirectory(), "source.bin")
-        File.WriteAllBytes(filePath, data)
-        Return filePath
     End Function
 
     ''' <summary>A BEGIN as the sender writes it; hashOf replaces the content that the hash covers.</summary>
@@ -109,7 +110,7 @@ Public Class DirectPeerTests
 
     <Fact>
     Public Async Function SendsAFile() As Task
-        Dim source = NewFile(60000)
+        Dim source = F.NewFile(60000)
         Dim target = Path.Combine(F.NewDirectory(), "received.bin")
         F.ManagerB.SelectIncomingDestination = Function(kind, name, id) If(kind = "FILE" AndAlso name = "source.bin", target, Nothing)
         Await Within(F.ManagerA.SendFileAsync(source))
@@ -133,7 +134,7 @@ Public Class DirectPeerTests
 
     <Fact>
     Public Async Function CancelledSendResumesFromThePartialFile() As Task
-        Dim source = NewFile(24576 * 3 + 5)
+        Dim source = F.NewFile(24576 * 3 + 5)
         Dim target = Path.Combine(F.NewDirectory(), "received.bin")
         F.ManagerB.SelectIncomingDestination = Function(kind, name, id) target
         ' Cancels as soon as the first chunk is out, as the Cancel Transfer button does.
@@ -219,7 +220,7 @@ Public Class DirectPeerTests
 
     <Fact>
     Public Async Function DownloadsTheFileTheRemoteUserPicks() As Task
-        Dim source = NewFile(60000)
+        Dim source = F.NewFile(60000)
         Dim target = Path.Combine(F.NewDirectory(), "downloaded.bin")
         Dim saved As New TaskCompletionSource(Of String)(TaskCreationOptions.RunContinuationsAsynchronously)
         Dim handler As FileTransferManager.StatusChangedEventHandler = Sub(text) If text.StartsWith("Transfer saved: ") Then saved.TrySetResult(text)
@@ -285,10 +286,7 @@ Public Class DirectPeerUiThreadTests
 
     <Fact>
     Public Sub ChunksPostedToABusyUiThreadAreWrittenInArrivalOrder()
-        Dim data(24576 * 1000 - 1) As Byte
-        Using random = RandomNumberGenerator.Create() : random.GetBytes(data) : End Using
-        Dim source = Path.Combine(F.NewDirectory(), "source.bin"), target = Path.Combine(F.NewDirectory(), "received.bin")
-        File.WriteAllBytes(source, data)
+        Dim source = F.NewFile(24576 * 1000), target = Path.Combine(F.NewDirectory(), "received.bin")
         F.ManagerB.StopAllTransfers()
         Dim sending As Task = Nothing
         UiThread.Run(Sub(host)
@@ -313,6 +311,6 @@ Public Class DirectPeerUiThreadTests
                          busy.Start()
                      End Sub, 90000)
         sending.Wait()
-        Assert.Equal(data, File.ReadAllBytes(target))
+        Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(target))
     End Sub
 End Class
