@@ -2,7 +2,7 @@
 ' .NET Framework 4.7.2+), which Mono lacks (its own copy throws PlatformNotSupportedException).
 ' Compiled into the program only off Windows. Builds a real self-signed RSA certificate with the
 ' requested extensions through Mono.Security (X509CertificateBuilder, PKCS12) and returns it with
-' its private key, loaded from a PKCS#12 that Mono can read.
+' its private key, loaded from a PKCS#12 that Mono can read and exported as that same PKCS#12.
 Imports System.Collections.ObjectModel
 Imports Mono.Security
 Imports MonoX509 = Mono.Security.X509
@@ -71,8 +71,28 @@ Namespace Global.System.Security.Cryptography.X509Certificates
             attributes.Add(MonoX509.PKCS9.localKeyId, New ArrayList() From {New Byte() {1, 0, 0, 0}})
             pfx.AddCertificate(New MonoX509.X509Certificate(builder.Sign(_key)), attributes)
             pfx.AddPkcs8ShroudedKeyBag(New MinimalRsa(_key), attributes)
-            Return New X509Certificate2(pfx.GetBytes(), String.Empty, X509KeyStorageFlags.Exportable)
+            Return New GeneratedCertificate(pfx.GetBytes())
         End Function
+
+        ''' <summary>
+        ''' Exports, for a PFX without a password, the PKCS#12 it was loaded from. Mono's own export
+        ''' writes the key numbers padded (see MinimalRsa), so about 1 in 70 exports lose the key on
+        ''' reload.
+        ''' </summary>
+        Private NotInheritable Class GeneratedCertificate
+            Inherits X509Certificate2
+            Private ReadOnly _pfx As Byte()
+
+            Public Sub New(pfx As Byte())
+                MyBase.New(pfx, String.Empty, X509KeyStorageFlags.Exportable)
+                _pfx = pfx
+            End Sub
+
+            Public Overrides Function Export(contentType As X509ContentType, password As String) As Byte()
+                If contentType = X509ContentType.Pfx AndAlso String.IsNullOrEmpty(password) Then Return CType(_pfx.Clone(), Byte())
+                Return MyBase.Export(contentType, password)
+            End Function
+        End Class
 
         ''' <summary>
         ''' Gives PKCS8 the key's numbers without the leading zero bytes that Mono pads them with:
