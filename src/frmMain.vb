@@ -1585,9 +1585,9 @@ Public Class frmMain
             oldFullScreenForm.Dispose()
         End If
 
-        Me.WindowState = FormWindowState.Maximized
-        Me.Show()
-        Me.Activate()
+        ' The acceptor streams its own desktop again, so the main window is minimised as at
+        ' session start.
+        Me.WindowState = FormWindowState.Minimized
 
     End Sub
 

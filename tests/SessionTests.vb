@@ -207,6 +207,8 @@ Public Class SessionTests
                           Assert.True(UiThread.WaitFor(Function() b.OwnedForms.OfType(Of frmRemoteFullScreen)().Any(Function(reverse) reverse.picFullScreen.Image IsNot Nothing)))
                           viewer.btnReverseShare.PerformClick()
                           Assert.True(UiThread.WaitFor(Function() Not b.OwnedForms.OfType(Of frmRemoteFullScreen)().Any(Function(reverse) reverse.Visible)))
+                          ' The acceptor's own desktop is streamed again, with its main window still minimised.
+                          Assert.Equal(FormWindowState.Minimized, b.WindowState)
                       End Sub)
     End Sub
 

@@ -22,4 +22,5 @@ bash stubs/netns.sh up
 ip netns exec ellefen-router mono stubs/bin/Debug/net48/ElleFen.Stubs.exe agent >"$HOME/agent.log" 2>&1 9>&- &
 agent=$!
 for i in $(seq 50); do grep -q listening "$HOME/agent.log" && break; sleep 0.2; done
-ip netns exec ellefen-app xvfb-run -a -s "-screen 0 1280x800x24" mono "$runner" tests/bin/Debug/net48/ElleFen.Tests.dll -noshadow -parallel none "$@" 9>&-
+# openbox manages the windows, so that minimising and maximising take effect as on a desktop.
+ip netns exec ellefen-app xvfb-run -a -s "-screen 0 1280x800x24" sh -c 'openbox >/dev/null 2>&1 & sleep 1; exec mono "$@"' mono "$runner" tests/bin/Debug/net48/ElleFen.Tests.dll -noshadow -parallel none "$@" 9>&-
