@@ -167,6 +167,8 @@ Public NotInheritable Class UpnpPortMapper
             ' The public address is queried before the mapping is added. If this call fails, no
             ' mapping is attempted.
             Dim externalAddressXml As String = Await SendSoapAsync(gatewayService.ControlUrl, gatewayService.ServiceType, "GetExternalIPAddress", "<NewRemoteHost></NewRemoteHost>")
+            ' Parsed before the mapping is added, so a reply that does not parse leaves no mapping.
+            Dim externalAddress As String = ExtractExternalAddress(externalAddressXml)
             ' Only the address needs escaping. The ports and lease are integers, and the other
             ' values are fixed text.
             Dim args As String = "<NewRemoteHost></NewRemoteHost><NewExternalPort>" & externalPort.ToString() & "</NewExternalPort><NewProtocol>TCP</NewProtocol><NewInternalPort>" & internalPort.ToString() & "</NewInternalPort><NewInternalClient>" & SecurityElementEscape(localAddress) & "</NewInternalClient><NewEnabled>1</NewEnabled><NewPortMappingDescription>WELLEDEX Remote</NewPortMappingDescription><NewLeaseDuration>" & leaseSeconds.ToString() & "</NewLeaseDuration>"
@@ -174,7 +176,7 @@ Public NotInheritable Class UpnpPortMapper
 
             result.Success = True
             ' This can be Nothing when the reply has no NewExternalIPAddress element.
-            result.ExternalAddress = ExtractExternalAddress(externalAddressXml)
+            result.ExternalAddress = externalAddress
             result.ExternalPort = externalPort
             ' Kept so that RemoveTcpMappingAsync can delete the mapping later without running
             ' discovery again.
@@ -248,7 +250,8 @@ Public NotInheritable Class UpnpPortMapper
             ' Redirects are refused so the request cannot leave the host that was just checked.
             request.AllowAutoRedirect = False
 
-            Using response2 As WebResponse = Await request.GetResponseAsync()
+            ' Timeout governs only the synchronous calls, so the request runs on the thread pool.
+            Using response2 As WebResponse = Await Task.Run(Function() request.GetResponse())
                 Using stream As Stream = response2.GetResponseStream()
                     Dim xmlDoc As XDocument = LoadBoundedXml(stream)
                     ' WANIPConnection is preferred over WANPPPConnection. The Contains match is
@@ -311,11 +314,12 @@ Public NotInheritable Class UpnpPortMapper
         ' The length is the UTF-8 byte count, which can exceed the character count.
         request.ContentLength = body.Length
 
-        Using stream As Stream = Await request.GetRequestStreamAsync()
+        ' Timeout governs only the synchronous calls, so these run on the thread pool.
+        Using stream As Stream = Await Task.Run(Function() request.GetRequestStream())
             Await stream.WriteAsync(body, 0, body.Length)
         End Using
 
-        Using response As WebResponse = Await request.GetResponseAsync()
+        Using response As WebResponse = Await Task.Run(Function() request.GetResponse())
             Using stream As Stream = response.GetResponseStream()
                 Return Await ReadBoundedResponseAsync(stream)
             End Using
