@@ -166,13 +166,15 @@ Public Class ScreenCapture
 
     ''' <summary>
     ''' Always captures and copies into an exact-size array, so the result does not depend on the
-    ''' shared buffer.
+    ''' shared buffer. The copy is made under the capture lock, so no other capture overwrites it.
     ''' </summary>
     Public Shared Function CaptureScreen() As Byte()
-        Dim frame As CapturedScreenFrame = CaptureScreenFrame(True)
-        Dim imageBytes As Byte() = New Byte(frame.Length - 1) {}
-        Buffer.BlockCopy(frame.Buffer, 0, imageBytes, 0, frame.Length)
-        Return imageBytes
+        SyncLock CaptureLock
+            Dim frame As CapturedScreenFrame = CaptureScreenFrame(True)
+            Dim imageBytes As Byte() = New Byte(frame.Length - 1) {}
+            Buffer.BlockCopy(frame.Buffer, 0, imageBytes, 0, frame.Length)
+            Return imageBytes
+        End SyncLock
     End Function
 
     Public Shared Sub ReleaseResources()
