@@ -28,6 +28,8 @@ Public Class frmChat
     Private ReadOnly audioEngine As New VoiceAudioEngine()
     Private ReadOnly callTimer As New Timer()
     Private voiceNoteBuffer As MemoryStream = Nothing
+    ' Held by the capture thread while it writes the note and by the UI thread while it swaps the buffer.
+    Private ReadOnly voiceNoteLock As New Object()
     Private recordingVoiceNote As Boolean = False
     Private callStartedAt As Date
     Private ReadOnly incomingVoiceChunks As New Dictionary(Of String, SortedDictionary(Of Integer, Byte()))()
@@ -414,6 +416,7 @@ Public Class frmChat
         WriteChatE2EEvent("CHAT_PEER_SET|" & If(String.IsNullOrWhiteSpace(PeerRemoteID), "EMPTY", PeerRemoteID))
         ' A history file is used only for all-digit peer IDs, so the file name is built from
         ' digits alone. Any other ID leaves historyFile empty, and nothing is loaded or saved.
+        historyFile = String.Empty
         If PeerRemoteID.Length > 0 AndAlso PeerRemoteID.All(Function(ch) Char.IsDigit(ch)) Then
             Dim historyDirectory = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "ElleFen", "ChatHistory")
             Directory.CreateDirectory(historyDirectory)
@@ -855,7 +858,7 @@ Public Class frmChat
         ' never streamed to the call. Once the buffer reaches 960000 bytes, later data is dropped;
         ' the last write can push it past that by one captured block.
         If recordingVoiceNote Then
-            SyncLock voiceNoteBuffer
+            SyncLock voiceNoteLock
                 If voiceNoteBuffer IsNot Nothing AndAlso voiceNoteBuffer.Length < 960000L Then
                     voiceNoteBuffer.Write(data, 0, data.Length)
                 End If
@@ -913,11 +916,13 @@ Public Class frmChat
         ' The buffer is turned into an array and disposed before sending, and a stop with no
         ' captured audio sends nothing.
         Dim pcm As Byte() = Nothing
-        If voiceNoteBuffer IsNot Nothing Then
-            pcm = voiceNoteBuffer.ToArray()
-            voiceNoteBuffer.Dispose()
-            voiceNoteBuffer = Nothing
-        End If
+        SyncLock voiceNoteLock
+            If voiceNoteBuffer IsNot Nothing Then
+                pcm = voiceNoteBuffer.ToArray()
+                voiceNoteBuffer.Dispose()
+                voiceNoteBuffer = Nothing
+            End If
+        End SyncLock
         If pcm Is Nothing OrElse pcm.Length = 0 Then Return
         Dim voiceID As String = Guid.NewGuid().ToString("N")
         SendVoiceNoteChunks(voiceID, pcm)
