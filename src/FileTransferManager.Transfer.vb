@@ -211,7 +211,9 @@ Partial Public Class FileTransferManager
             For Each id In _incoming.Keys : incoming.Add(id) : Next
         End SyncLock
         For Each item In outgoing
-            item.Value.Cancellation.Cancel()
+            ' SendSourceAsync disposes the token source in its Finally, so a snapshot entry may
+            ' already be disposed.
+            Try : item.Value.Cancellation.Cancel() : Catch ex As ObjectDisposedException : End Try
             ' Waits at most 5 seconds for the notice. The outer Await yields the winning task and
             ' the inner one rethrows its failure, which is swallowed so one unreachable send does
             ' not stop the rest.

@@ -119,7 +119,10 @@ Public Class FileTransferManager
             End If
         Next
         For Each childDirectory In Directory.GetDirectories(source)
-            CopyDirectoryTree(childDirectory, Path.Combine(destination, New DirectoryInfo(childDirectory).Name))
+            ' Linked subfolders are skipped like linked files.
+            If (New DirectoryInfo(childDirectory).Attributes And FileAttributes.ReparsePoint) <> FileAttributes.ReparsePoint Then
+                CopyDirectoryTree(childDirectory, Path.Combine(destination, New DirectoryInfo(childDirectory).Name))
+            End If
         Next
     End Sub
 
@@ -181,8 +184,12 @@ Public Class FileTransferManager
         End SyncLock
         If transfer IsNot Nothing AndAlso transfer.Stream IsNot Nothing Then
             Try
-                transfer.Stream.Flush()
-                transfer.Stream.Dispose()
+                ' Dispose runs even when the flush fails, so the partial file is not left open.
+                Try
+                    transfer.Stream.Flush()
+                Finally
+                    transfer.Stream.Dispose()
+                End Try
             Catch
             End Try
             transfer.Stream = Nothing

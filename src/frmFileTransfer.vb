@@ -214,7 +214,8 @@ Public Class frmFileTransfer
         ' sent.
         If Not String.IsNullOrWhiteSpace(configuredPath) Then
             If Not IO.File.Exists(configuredPath) Then
-                Throw New IO.FileNotFoundException("Configured E2E source file was not found.", configuredPath)
+                _status.Text = "Transfer failed: Configured E2E source file was not found."
+                Return
             End If
 
             WriteE2EEvent($"FILE_TRANSFER_SEND_BUTTON_CLICKED|{configuredPath}")
@@ -298,8 +299,13 @@ Public Class frmFileTransfer
         ' The button is disabled before the await so repeated clicks cannot issue more cancel
         ' requests while one is pending.
         _cancel.Enabled = False
-        Await _manager.CancelCurrentTransfersAsync()
-        _status.Text = "Cancellation requested. Partial data is retained so the transfer can resume."
+        Try
+            Await _manager.CancelCurrentTransfersAsync()
+            _status.Text = "Cancellation requested. Partial data is retained so the transfer can resume."
+        Catch ex As Exception
+            _status.Text = "Cancel failed: " & ex.Message
+            _cancel.Enabled = True
+        End Try
     End Sub
 
     ''' <summary>
