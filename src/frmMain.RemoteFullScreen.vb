@@ -175,9 +175,9 @@ Partial Public Class frmMain
 
                 isReverseShareActive = False
 
-                ' The acceptor streams its own desktop again, so the main window is minimised as at
-                ' session start.
-                Me.WindowState = FormWindowState.Minimized
+                Me.WindowState = FormWindowState.Maximized
+                Me.Show()
+                Me.Activate()
 
                 If isRemoteConnected AndAlso Not isClosing AndAlso Not isEndingSession Then
                     forceNextScreenFrame = True
