@@ -119,9 +119,10 @@ Public Class FileTransferManager
             End If
         Next
         For Each childDirectory In Directory.GetDirectories(source)
+            Dim childInfo As New DirectoryInfo(childDirectory)
             ' Linked subfolders are skipped like linked files.
-            If (New DirectoryInfo(childDirectory).Attributes And FileAttributes.ReparsePoint) <> FileAttributes.ReparsePoint Then
-                CopyDirectoryTree(childDirectory, Path.Combine(destination, New DirectoryInfo(childDirectory).Name))
+            If (childInfo.Attributes And FileAttributes.ReparsePoint) <> FileAttributes.ReparsePoint Then
+                CopyDirectoryTree(childDirectory, Path.Combine(destination, childInfo.Name))
             End If
         Next
     End Sub
