@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports System.Threading.Tasks
 
 Partial Public Class frmMain
@@ -23,12 +22,6 @@ Partial Public Class frmMain
 
         Try
 
-            Dim totalWatch As Stopwatch =
-            Stopwatch.StartNew()
-
-            Dim captureWatch As Stopwatch =
-            Stopwatch.StartNew()
-
             Dim useFastCapture As Boolean =
             forceNextScreenFrame
 
@@ -51,26 +44,17 @@ Partial Public Class frmMain
             Await Task.Run(Function() ScreenCapture.CaptureScreenFrame(useFastCapture,
                                                                        targetWindowHandle))
 
-            captureWatch.Stop()
-
             If capturedFrame Is Nothing Then
                 screenTimer.Interval = 100
                 Return
             End If
             screenTimer.Interval = 50
 
-            Dim sendWatch As Stopwatch =
-            Stopwatch.StartNew()
-
             Await relay.SendScreenFrameAsync(capturedFrame.Buffer, capturedFrame.Length)
             If Not e2eScreenSentLogged Then
                 e2eScreenSentLogged = True
                 WriteE2EEvent("SCREEN_SENT|" & capturedFrame.Length.ToString())
             End If
-
-            sendWatch.Stop()
-
-            totalWatch.Stop()
 
         Catch ex As Exception
 

@@ -227,7 +227,7 @@ Public Class frmMain
                 ' Blocks until the old listener has stopped, because the new one starts on the
                 ' same port.
                 directPeerService.StopAsync().GetAwaiter().GetResult()
-            Catch flushEx As Exception
+            Catch ex As Exception
 
             End Try
             directPeerService.Dispose()
@@ -464,14 +464,6 @@ Public Class frmMain
             Dim secondSeparatorIndex As Integer = message.IndexOf("|"c, firstSeparatorIndex + 1)
 
             If secondSeparatorIndex > 0 Then
-
-                Dim capturedAtTicks As Long
-
-                If Long.TryParse(message.Substring(firstSeparatorIndex + 1, secondSeparatorIndex - firstSeparatorIndex - 1), capturedAtTicks) Then
-
-                    Dim transportAge = TimeSpan.FromTicks(DateTime.UtcNow.Ticks - capturedAtTicks)
-                    Dim transportLatencyMs = transportAge.TotalMilliseconds
-                End If
 
                 ' Base64 text has no '|', so everything after the second separator is the image.
                 Dim base64Image = message.Substring(secondSeparatorIndex + 1)
@@ -866,7 +858,6 @@ Public Class frmMain
 
                 Try
 
-                    Dim sw = Stopwatch.StartNew()
                     Dim imageBytes = Convert.FromBase64String(frameText)
 
                     Using imageStream As New MemoryStream(imageBytes)
@@ -883,7 +874,6 @@ Public Class frmMain
 
                     imageBytes = Nothing
                     frameText = Nothing
-                    sw.Stop()
 
                     ' A newer frame arrived during the decode. This one is dropped and the loop
                     ' decodes the newest.
