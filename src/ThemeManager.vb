@@ -102,8 +102,8 @@ Public Class ThemeManager
         Dim leftHoverColor As Color = If(isDark, Color.FromArgb(62, 108, 178), Color.FromArgb(225, 232, 242))
         Dim leftPressedColor As Color = If(isDark, Color.FromArgb(38, 72, 125), Color.FromArgb(210, 220, 235))
 
-        ' Same RGB as PrimaryColor, so these buttons look the same in both themes.
-        Dim normalBackColor As Color = Color.FromArgb(25, 45, 85)
+        ' PrimaryColor, so these buttons look the same in both themes.
+        Dim normalBackColor As Color = PrimaryColor
         Dim normalHoverColor As Color = Color.FromArgb(39, 65, 112)
         Dim normalPressedColor As Color = Color.FromArgb(16, 31, 61)
 

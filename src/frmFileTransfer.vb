@@ -26,7 +26,7 @@ Public Class frmFileTransfer
         Dim lblTitle As New Label() With {
             .Text = "File Transfer",
             .Font = New Font("Segoe UI", 20.0F, FontStyle.Bold),
-            .ForeColor = Color.FromArgb(25, 45, 85),
+            .ForeColor = ThemeManager.PrimaryColor,
             .AutoSize = True,
             .Location = New Point(28, 24)
         }
@@ -98,7 +98,7 @@ Public Class frmFileTransfer
             .Location = New Point(x, y),
             .Size = New Size(205, 48),
             .FlatStyle = FlatStyle.Flat,
-            .BackColor = Color.FromArgb(25, 45, 85),
+            .BackColor = ThemeManager.PrimaryColor,
             .ForeColor = Color.White,
             .Font = New Font("Segoe UI", 10.0F, FontStyle.Bold),
             .Cursor = Cursors.Hand

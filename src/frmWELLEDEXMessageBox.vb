@@ -9,7 +9,7 @@ Public Class frmWELLEDEXMessageBox
     Private Function GetMessageIconColor(messageType As MessageType) As Color
         Select Case messageType
             Case MessageType.Success
-                Return Color.FromArgb(40, 167, 100)
+                Return ThemeManager.AccentColor
             Case MessageType.Error
                 Return Color.FromArgb(220, 53, 69)
             Case MessageType.Warning
