@@ -199,7 +199,7 @@ Public NotInheritable Class UpnpPortMapper
 
     Private Shared Async Function FindInternetGatewayAsync() As Task(Of GatewayService)
         Dim searchMessage As String = "M-SEARCH * HTTP/1.1" & vbCrLf &
-            "HOST: 239.255.255.250:1900" & vbCrLf &
+            "HOST: " & SsdpAddress & ":" & SsdpPort.ToString() & vbCrLf &
             "MAN: ""ssdp:discover""" & vbCrLf &
             "MX: 2" & vbCrLf &
             "ST: urn:schemas-upnp-org:device:InternetGatewayDevice:1" & vbCrLf & vbCrLf
@@ -251,8 +251,8 @@ Public NotInheritable Class UpnpPortMapper
             request.AllowAutoRedirect = False
 
             ' Timeout governs only the synchronous calls, so the request runs on the thread pool.
-            Using response2 As WebResponse = Await Task.Run(Function() request.GetResponse())
-                Using stream As Stream = response2.GetResponseStream()
+            Using descriptionResponse As WebResponse = Await Task.Run(Function() request.GetResponse())
+                Using stream As Stream = descriptionResponse.GetResponseStream()
                     Dim xmlDoc As XDocument = LoadBoundedXml(stream)
                     ' WANIPConnection is preferred over WANPPPConnection. The Contains match is
                     ' loose, and the exact form is enforced below.
