@@ -125,9 +125,9 @@ Public NotInheritable Class DirectPeerTransport
         Try
             ' Wrapped so RawData can be read. Any failure while reading or hashing counts as a
             ' pin mismatch, not an error.
-            Using certificate2 As New X509Certificate2(certificate)
+            Using wrappedCertificate As New X509Certificate2(certificate)
                 Return String.Equals(
-                    GetSha256CertificatePin(certificate2),
+                    GetSha256CertificatePin(wrappedCertificate),
                     expected,
                     StringComparison.Ordinal)
             End Using
@@ -257,7 +257,7 @@ Public NotInheritable Class DirectPeerTransport
     Private Async Function AcceptLoopAsync(token As CancellationToken) As Task
         While Not token.IsCancellationRequested
             Dim remoteClient As TcpClient = Nothing
-            Dim accepted As Boolean = False
+            Dim acceptFailed As Boolean = False
             Try
                 remoteClient = Await _listener.AcceptTcpClientAsync().ConfigureAwait(False)
                 remoteClient.NoDelay = True
@@ -304,16 +304,16 @@ Public NotInheritable Class DirectPeerTransport
             Catch ex As SocketException
                 If token.IsCancellationRequested Then Exit While
                 If remoteClient IsNot Nothing Then remoteClient.Close()
-                accepted = True
+                acceptFailed = True
             Catch ex As Exception
                 If token.IsCancellationRequested Then Exit While
                 If remoteClient IsNot Nothing Then remoteClient.Close()
                 Trace.WriteLine($"WELLEDEX Direct peer accept error: {ex.Message}")
-                accepted = True
+                acceptFailed = True
             End Try
             ' Waits 250 ms after an accept error so a persistent failure does not spin the
             ' loop.
-            If accepted Then Await Task.Delay(250).ConfigureAwait(False)
+            If acceptFailed Then Await Task.Delay(250).ConfigureAwait(False)
         End While
     End Function
 

@@ -98,15 +98,14 @@ Partial Public Class FileTransferManager
     ''' </summary>
     Private Async Function SendSourceAsync(sourcePath As String, isFolder As Boolean, Optional kindOverride As String = Nothing, Optional displayNameOverride As String = Nothing) As Task
         If Not IsConnected Then Throw New IOException("Remote session is not connected.")
-        Dim sourceName = sourcePath
         If isFolder Then
-            If Not Directory.Exists(sourceName) Then Throw New DirectoryNotFoundException(sourceName)
+            If Not Directory.Exists(sourcePath) Then Throw New DirectoryNotFoundException(sourcePath)
         Else
-            If Not File.Exists(sourceName) Then Throw New FileNotFoundException("File not found.", sourceName)
+            If Not File.Exists(sourcePath) Then Throw New FileNotFoundException("File not found.", sourcePath)
         End If
 
-        Dim readablePath = sourceName
-        Dim displayName = If(String.IsNullOrWhiteSpace(displayNameOverride), If(isFolder, New DirectoryInfo(sourceName).Name, Path.GetFileName(sourceName)), displayNameOverride)
+        Dim readablePath = sourcePath
+        Dim displayName = If(String.IsNullOrWhiteSpace(displayNameOverride), If(isFolder, New DirectoryInfo(sourcePath).Name, Path.GetFileName(sourcePath)), displayNameOverride)
         Dim transferKind = If(String.IsNullOrWhiteSpace(kindOverride), If(isFolder, "FOLDER", "FILE"), kindOverride)
         ' Stays Nothing for plain files, so the outer Finally never deletes a user's file.
         Dim archivePath As String = Nothing
@@ -114,7 +113,7 @@ Partial Public Class FileTransferManager
             If isFolder Then
                 archivePath = Path.Combine(Path.GetTempPath(), "ElleFen-" & Guid.NewGuid().ToString("N") & ".zip")
                 ' The length and hash below come from the finished archive, not the folder.
-                Await Task.Run(Sub() CreateFolderArchive(sourceName, archivePath))
+                Await Task.Run(Sub() CreateFolderArchive(sourcePath, archivePath))
                 readablePath = archivePath
             End If
 

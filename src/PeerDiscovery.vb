@@ -104,7 +104,7 @@ Public NotInheritable Class PeerDiscovery
                 ' address are ignored.
                 If Not peers.ContainsKey(key) Then
                     peers.Add(key, New DiscoveredPeer With {
-                        .MachineName = parts(1),
+                        .MachineName = machineName,
                         .Address = result.RemoteEndPoint.Address,
                         .Port = DiscoveryPort
                     })

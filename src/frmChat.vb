@@ -352,7 +352,7 @@ Public Class frmChat
             ElseIf TypeOf chatControl Is Panel Then
                 Dim messageKind As String = CStr(If(chatControl.Tag, String.Empty))
                 If messageKind = String.Empty Then Continue For
-                chatControl.BackColor = If(CStr(chatControl.Tag) = "OUT", outgoing, incoming)
+                chatControl.BackColor = If(messageKind = "OUT", outgoing, incoming)
                 For Each messageChild As Control In chatControl.Controls
                     If TypeOf messageChild Is Label Then
                         messageChild.ForeColor = If(messageChild.Dock = DockStyle.Bottom, muted, ThemeManager.TextColor)
