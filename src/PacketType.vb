@@ -1,5 +1,3 @@
-Imports System.IO.Compression
-
 ''' <summary>
 ''' Backed by Byte with explicit values, so reordering members keeps their numbers.
 ''' </summary>

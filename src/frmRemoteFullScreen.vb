@@ -20,7 +20,6 @@ Partial Public Class frmRemoteFullScreen
         ' returns False, monitor-only affinity is tried.
         If Not SetWindowDisplayAffinity(Handle, WDA_EXCLUDEFROMCAPTURE) Then
             ' Some Windows versions reject exclusion; monitor-only capture is the best fallback.
-            Marshal.GetLastWin32Error()
             SetWindowDisplayAffinity(Handle, WDA_MONITOR)
         End If
     End Sub
@@ -212,7 +211,6 @@ Partial Public Class frmRemoteFullScreen
         Me.Close()
     End Sub
 
-    ' --- Keyboard Integration for Full Screen ---
     Private Sub frmRemoteFullScreen_KeyboardIntegration_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Try
             ' Exclude this window from recursive capture. If the Windows version
